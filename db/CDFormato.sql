@@ -146,6 +146,7 @@ RETURNS integer LANGUAGE sql AS $$
         + (SELECT count(*) FROM oi))::integer
 $$;
 
+-- An empty Guid target section or question is stored as none (NULL).
 CREATE OR REPLACE FUNCTION SPI_DETALLE_ACCION(IdFormato uuid, IdSeccion uuid, IdPregunta uuid, IdValor varchar,
     IdSeccionD uuid, IdPreguntaD uuid, Finalizar integer) RETURNS integer LANGUAGE sql AS $$
   WITH x AS (INSERT INTO DetalleAccion (IdFormato, IdSeccion, IdPregunta, IdValor, IdSeccionD, IdPreguntaD, Finalizar)
@@ -382,8 +383,13 @@ RETURNS TABLE (FechaPrimerRegistro timestamp) LANGUAGE sql AS $$
   SELECT min(c.FechaVisita) FROM Cabecera c JOIN Formato f ON f.IdFormato = c.IdFormato WHERE f.Nemotecnico = $1
 $$;
 
+-- The delete is kept in CabeceraLog (Accion 'DELETE'); the count is of headers deleted.
 CREATE OR REPLACE FUNCTION SPD_CABECERA(IdCabecera integer) RETURNS integer LANGUAGE sql AS $$
-  WITH x AS (DELETE FROM Cabecera c WHERE c.IdCabecera = $1 RETURNING 1)
+  WITH x AS (DELETE FROM Cabecera c WHERE c.IdCabecera = $1 RETURNING c.*),
+  l AS (INSERT INTO CabeceraLog (IdCabecera, Codigo, FechaVisita, CodigoGrupoVisita, CodigoVisita, IdFormato, CodigoLocal,
+      CodigoProyecto, CodigoUsuario, logStatus, Completo, Accion)
+    SELECT x.IdCabecera, x.Codigo, x.FechaVisita, x.CodigoGrupoVisita, x.CodigoVisita, x.IdFormato, x.CodigoLocal,
+      x.CodigoProyecto, x.CodigoUsuario, x.logStatus, x.Completo, 'DELETE' FROM x)
   SELECT count(*)::integer FROM x
 $$;
 

@@ -85,6 +85,7 @@ Public Class CDFormato
     Private Const spSPS_SALTO_CONDICIONAL As String = "SPS_SALTO_CONDICIONAL"
     Private Const spSPS_VARIABLES_TEXTO As String = "SPS_VARIABLES_TEXTO"
     Private Const spSPS_FORMATO_PROYECTO2 As String = "SPS_FORMATO_PROYECTO2"
+    Private Const spSPS_VALIDACION_FORMATO As String = "SPS_VALIDACION_FORMATO"
     Private Const spSPD_VALIDACION_FORMATO As String = "SPD_VALIDACION_FORMATO"
     ''' <summary>
     ''' The procedure that runs is SPS_FORMULARIOS_TEST1, the value here, not the name the
@@ -110,7 +111,7 @@ Public Class CDFormato
         Return dt
     End Function
     Public Function GetValidacionFormato(ByVal IdFormato As String, ByVal TipoError As Integer) As DataTable
-        Dim da As New SqlDataAdapter(spSPS_FORMATO_PROYECTO2, cn)
+        Dim da As New SqlDataAdapter(spSPS_VALIDACION_FORMATO, cn)
         Dim dt As New DataTable
         da.SelectCommand.CommandType = CommandType.StoredProcedure
         'Add Parameters to SPROC
@@ -175,7 +176,7 @@ Public Class CDFormato
         Return dt
     End Function
     Public Function GetVariablesTexto(ByVal idFormato As String, ByVal idSeccion As String) As DataTable
-        Dim da As New SqlDataAdapter(spSPS_SALTO_CONDICIONAL, cn)
+        Dim da As New SqlDataAdapter(spSPS_VARIABLES_TEXTO, cn)
         Dim dt As New DataTable
         da.SelectCommand.CommandType = CommandType.StoredProcedure
         'Add Parameters to SPROC

@@ -6,18 +6,19 @@ cd "$(dirname "$0")/.."
 if ! command -v pg_ctlcluster >/dev/null || [ ! -d /usr/lib/postgresql/15 ]; then
   apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq postgresql-15 >/dev/null
 fi
-pg_ctlcluster 15 main start 2>/dev/null || true
+pg_ctlcluster 15 main start >/dev/null 2>&1 || true
 until su postgres -c "pg_isready -q"; do sleep 1; done
 if [ -f stubs/SqlServer/stand-in.pid ]; then
   kill "$(cat stubs/SqlServer/stand-in.pid)" 2>/dev/null || true
   rm -f stubs/SqlServer/stand-in.pid
 fi
-su postgres -c "psql -q -v ON_ERROR_STOP=1" <<'SQL'
+su postgres -c "psql -q -v ON_ERROR_STOP=1" >/dev/null <<'SQL'
 SELECT pg_terminate_backend(pid) FROM pg_stat_activity WHERE datname = 'backend' AND pid <> pg_backend_pid();
 DROP DATABASE IF EXISTS backend;
 DO $$ BEGIN IF NOT EXISTS (SELECT FROM pg_roles WHERE rolname = 'backend') THEN
   CREATE ROLE backend LOGIN PASSWORD 'backend'; END IF; END $$;
 CREATE DATABASE backend OWNER backend;
+SET client_min_messages = warning;
 SQL
 export PGPASSWORD=backend
 for f in db/tables.sql db/CDProyecto.sql db/CDLocal.sql db/ProjectImageData.sql db/CDUsuario.sql \

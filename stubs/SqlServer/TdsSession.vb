@@ -147,16 +147,16 @@ Public Class TdsSession
             End If
             If inTransaction Then Execute("SAVEPOINT tds_call")
             Dim isWrite As Boolean
-            Using check As New NpgsqlCommand("SELECT NOT p.proretset AND p.prorettype = 'integer'::regtype FROM pg_proc p WHERE p.proname = lower($1) LIMIT 1", pg)
+            Using check As New NpgsqlCommand("SELECT NOT p.proretset AND p.prorettype = 'integer'::regtype FROM pg_proc p WHERE p.proname = lower($1) AND p.pronamespace = 'public'::regnamespace LIMIT 1", pg)
                 check.Parameters.Add(New NpgsqlParameter With {.Value = name})
                 isWrite = CBool(If(check.ExecuteScalar(), False))
             End Using
             Dim arguments As New List(Of String)
             For i As Integer = 0 To names.Count - 1
-                arguments.Add(Quote(names(i)) & " => $" & (i + 1).ToString())
+                arguments.Add(names(i) & " => $" & (i + 1).ToString())
             Next
             Dim result As New TokenWriter()
-            Using command As New NpgsqlCommand("SELECT * FROM " & Quote(name) & "(" & String.Join(", ", arguments) & ")", pg)
+            Using command As New NpgsqlCommand("SELECT * FROM " & name & "(" & String.Join(", ", arguments) & ")", pg)
                 For Each v As Object In values
                     command.Parameters.Add(New NpgsqlParameter With {.NpgsqlDbType = NpgsqlDbType.Unknown, .Value = v})
                 Next
@@ -286,11 +286,6 @@ Public Class TdsSession
         End Select
         reply.Done(&HFD, 0, 0, 0)
     End Sub
-
-    ' A plain identifier, lower-cased as PostgreSQL folds it; quoted so that a name such as Version or Dec stays a name.
-    Private Shared Function Quote(name As String) As String
-        Return ControlChars.Quote & name.ToLowerInvariant() & ControlChars.Quote
-    End Function
 
     Private Sub Execute(sql As String)
         Using command As New NpgsqlCommand(sql, pg)
