@@ -10,7 +10,8 @@ Public Class CDLocalTests
         Return CInt(lo.ListaCombos().Select("Descripcion = '" & d & "'")(0)("IdCombo"))
     End Function
 
-    <Fact> Public Sub L1_Sites()
+    <Fact>
+    Public Sub L1_Sites()
         Dim a = Fresh.Text("A"), b = Fresh.Text("B")
         Assert.Equal(1, lo.InsertarLocal(2, "Sede " & a, a)) : Assert.Equal(1, lo.InsertarLocal(2, "Sede " & b, b))
         Dim ra = Site(a), rb = Site(b)
@@ -22,7 +23,8 @@ Public Class CDLocalTests
         Assert.DoesNotContain(a, sedes) : Assert.Contains(b, sedes)
     End Sub
 
-    <Fact> Public Sub L2_OrganisationProjects()
+    <Fact>
+    Public Sub L2_OrganisationProjects()
         Dim pj As New CDProyecto(), a = Fresh.Code(), b = Fresh.Code()
         pj.InsertarProyecto(a, "A", "A", "es", "u") : pj.InsertarProyecto(b, "B", "B", "es", "u")
         Assert.Equal(1, lo.AsignarProyecto(1, a)) : Assert.Equal(1, lo.AsignarProyecto(1, b))
@@ -33,7 +35,8 @@ Public Class CDLocalTests
         Assert.Equal(0, pj.ListarProyectoOrganizacion(1).Rows.Count)
     End Sub
 
-    <Fact> Public Sub L3_Combos()
+    <Fact>
+    Public Sub L3_Combos()
         Dim a = Fresh.Text("C"), b = Fresh.Text("C")
         Assert.Equal(1, lo.NewCombo(a)) : Assert.Equal(1, lo.NewCombo(b))
         Dim ia = ComboId(a), ib = ComboId(b)
@@ -44,7 +47,8 @@ Public Class CDLocalTests
         Assert.Equal(1, CInt(lo.ListaCombosxID(ib).Rows(0)("Estado")))
     End Sub
 
-    <Fact> Public Sub L4_ComboItems()
+    <Fact>
+    Public Sub L4_ComboItems()
         Dim d = Fresh.Text("C")
         lo.NewCombo(d)
         Dim id = ComboId(d)

@@ -41,14 +41,16 @@ Public Class CDProyectoTests
         Return c
     End Function
 
-    <Fact> Public Sub P1_OrganisationsAndServices()
+    <Fact>
+    Public Sub P1_OrganisationsAndServices()
         Dim orgs = Col(pj.ListarOrganizacion(), "CodigoOrganizacion")
         Assert.Contains("1", orgs) : Assert.Contains("2", orgs)
         Assert.Equal({"1", "2", "3"}, Col(pj.ListarTipoServicio(1), "CodigoTipoServicio"))
         Assert.Equal({"4", "5"}, Col(pj.ListarTipoServicio(2), "CodigoTipoServicio"))
     End Sub
 
-    <Fact> Public Sub P2_Projects()
+    <Fact>
+    Public Sub P2_Projects()
         Dim a = NewProject(), b = NewProject()
         Dim r = pj.ObtenerProyecto(a).Rows(0)
         Assert.Equal("Proyecto " & a, CStr(r("DescripcionProyecto"))) : Assert.Equal(1, CInt(r("Estado")))
@@ -63,7 +65,8 @@ Public Class CDProyectoTests
         Assert.Contains(a.ToString(), org) : Assert.DoesNotContain(b.ToString(), org)
     End Sub
 
-    <Fact> Public Sub P3_VisitGroups()
+    <Fact>
+    Public Sub P3_VisitGroups()
         Dim p = NewProject()
         Assert.Equal(1, pj.InsertarGrupo(p, 1, "Tamizaje", 2, "u", 1))
         Assert.Equal(1, pj.InsertarGrupo(p, 2, "Basal", 1, "u", 1))
@@ -74,7 +77,8 @@ Public Class CDProyectoTests
         Assert.Equal({"1"}, Col(pj.ListarGrupos(p), "CodigoGrupoVisita"))
     End Sub
 
-    <Fact> Public Sub P4_Visits()
+    <Fact>
+    Public Sub P4_Visits()
         Dim p = NewProject()
         pj.InsertarGrupo(p, 1, "G", 1, "u", 1)
         Assert.Equal(1, pj.InsertarVisita(p, 1, 1, "Visita 1", "V1", 2, "u", 1))
@@ -86,7 +90,8 @@ Public Class CDProyectoTests
         Assert.Equal({"2"}, Col(pj.ListarEtapasPorGrupo(p, 1), "CodigoVisita"))
     End Sub
 
-    <Fact> Public Sub P5_PTIDs()
+    <Fact>
+    Public Sub P5_PTIDs()
         Dim x As New ProyectoRig(), k = Fresh.Text("K"), z = Fresh.Text("Z")
         For Each n In {k & "1", k & "2", z} : Assert.Equal(1, pj.InsertarPTID(x.Loc, x.P, n)) : Next
         x.Cab(k & "1", "10/01/2024")
@@ -96,7 +101,8 @@ Public Class CDProyectoTests
         Assert.Equal({k & "1"}, Col(pj.ListarPTIDs(x.Loc, x.P), "Numero"))
     End Sub
 
-    <Fact> Public Sub P6_Geography()
+    <Fact>
+    Public Sub P6_Geography()
         Dim x As New ProyectoRig(), a = Fresh.Text("A"), b = Fresh.Text("B")
         x.Cab(a, "10/01/2024", dist:="150122") : x.Cab(b, "10/02/2024", dist:="150104")
         Assert.Equal({"Barranco", "Miraflores"}, Col(pj.ListarDistrito(x.P), "Descripcion"))
@@ -106,7 +112,8 @@ Public Class CDProyectoTests
         Assert.Equal({b}, Col(pj.ListarGeo_PTIDMAPA("", x.P, "", "", "150104"), "Codigo"))
     End Sub
 
-    <Fact> Public Sub P7_ParticipantVisits()
+    <Fact>
+    Public Sub P7_ParticipantVisits()
         Dim x As New ProyectoRig(), a = Fresh.Text("A"), b = Fresh.Text("B"), us As New CDUsuario(), fo As New CDFormato()
         us.InsertarUsuario(x.Loc, Fresh.Text("u"), "N", "N", "N", "n@x.org", 1, 1)
         Dim u = us.ListarUsuariosLocal(x.Loc).Rows(0)("CodigoUsuario").ToString()
@@ -123,7 +130,8 @@ Public Class CDProyectoTests
         Assert.Equal({b}, Col(pj.GetListarPacientesPTID(x.P, x.Loc, "en", b), "Codigo"))
     End Sub
 
-    <Fact> Public Sub RefusedDuplicateProject_And_DeleteOfMissing()
+    <Fact>
+    Public Sub RefusedDuplicateProject_And_DeleteOfMissing()
         Dim a = NewProject()
         Assert.Equal(-1, pj.InsertarProyecto(a, "X", "Otro", "es", "u"))
         Assert.Equal("Proyecto " & a, CStr(pj.ObtenerProyecto(a).Rows(0)("DescripcionProyecto")))

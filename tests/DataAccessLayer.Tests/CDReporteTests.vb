@@ -1,7 +1,8 @@
 Public Class CDReporteTests
     Private ReadOnly T As New CDReporte()
 
-    <Fact> Public Sub T1_QuestionsAndOptions()
+    <Fact>
+    Public Sub T1_QuestionsAndOptions()
         Dim x As New RespuestaRig(2, "01", 1), et As New CDEtiqueta()
         Dim e = et.InsertarEtiqueta(x.P(0), "E", "Si/No", "u").Rows(0)("IdEtiqueta").ToString()
         et.InsertarOpcion(e, "1", "Si", 1) : et.InsertarOpcion(e, "2", "No", 2)
@@ -16,7 +17,8 @@ Public Class CDReporteTests
         Assert.Equal("Femenino", CStr(T.GetOpcionesPregunta(f, p, "CB").Rows(1)("Glosa")))
     End Sub
 
-    <Fact> Public Sub T2_ReportData()
+    <Fact>
+    Public Sub T2_ReportData()
         Dim x As New RespuestaRig(2, "02"), h1 = x.Cab(Fresh.Text("A")), h2 = x.Cab(Fresh.Text("B"), 1, "16/03/2024", 0)
         x.Resp(h1, 0, "1") : x.Resp(h1, 1, "2") : x.Resp(h2, 0, "1") : x.Resp(h2, 1, "1")
         Assert.Equal(2, T.GetDatosRespuesta(x.P(0)).Rows.Count)
@@ -31,7 +33,8 @@ Public Class CDReporteTests
         Assert.Equal(2, CInt(dem.Rows(0)("Participantes")))
     End Sub
 
-    <Fact> Public Sub T2_CrossTableCountsEachPairOncePerHeader()
+    <Fact>
+    Public Sub T2_CrossTableCountsEachPairOncePerHeader()
         Dim x As New RespuestaRig(2), r As New CDRespuesta()
         For i = 1 To 2
             Dim h = x.Cab(Fresh.Text("A"))

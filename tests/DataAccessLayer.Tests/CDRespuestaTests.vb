@@ -30,7 +30,8 @@ End Class
 Public Class CDRespuestaTests
     Private ReadOnly R As New CDRespuesta()
 
-    <Fact> Public Sub R1_Headers()
+    <Fact>
+    Public Sub R1_Headers()
         Dim x As New RespuestaRig(1), a = Fresh.Text("A"), b = Fresh.Text("B"), pj As New CDProyecto()
         pj.InsertarPTID(x.Loc, x.Proy, a) : pj.InsertarPTID(x.Loc, x.Proy, b)
         Dim h1 = x.Cab(a), h2 = x.Cab(a, 2)
@@ -45,7 +46,8 @@ Public Class CDRespuestaTests
         Assert.Equal(b, CStr(libres.Rows(0)("Numero")))
     End Sub
 
-    <Fact> Public Sub R1_RefusedHeaderReturnsMinusOneAndLeavesNothing()
+    <Fact>
+    Public Sub R1_RefusedHeaderReturnsMinusOneAndLeavesNothing()
         Dim x As New RespuestaRig(1), a = Fresh.Text("A")
         Assert.Equal(-1, x.Cab(a, 1, "31/02/2024"))
         Assert.Equal(-1, R.InsertarCabecera(a, "15/03/2024", 1, 1, "N", Guid.NewGuid().ToString(), x.Loc, x.Proy, "u", 1, 1))
@@ -53,7 +55,8 @@ Public Class CDRespuestaTests
         Assert.Equal(0, R.GetLogFormatoVisita(x.F, a, x.Proy, 1, 1).Rows.Count)
     End Sub
 
-    <Fact> Public Sub R1_UsedCodeLeavesFreeListAndComesBackWhenHeaderDeleted()
+    <Fact>
+    Public Sub R1_UsedCodeLeavesFreeListAndComesBackWhenHeaderDeleted()
         Dim x As New RespuestaRig(1), a = Fresh.Text("A")
         Call New CDProyecto().InsertarPTID(x.Loc, x.Proy, a)
         Dim h = x.Cab(a)
@@ -62,7 +65,8 @@ Public Class CDRespuestaTests
         Assert.Equal(a, CStr(R.GetListarIdsLibres(x.Loc, x.Proy).Rows(0)("Numero")))
     End Sub
 
-    <Fact> Public Sub R2_Answers()
+    <Fact>
+    Public Sub R2_Answers()
         Dim x As New RespuestaRig(2), h = x.Cab(Fresh.Text("A"))
         Assert.Equal(1, R.InsertarDetalle(h, x.F, x.S, x.P(0), "12"))
         Assert.Equal(1, R.InsertarDetalle(h, x.F, x.S, x.P(1), "34"))
@@ -71,7 +75,8 @@ Public Class CDRespuestaTests
         Assert.Equal(0, R.GetRespuesta(h, x.F, x.S, x.P(0)).Rows.Count)
     End Sub
 
-    <Fact> Public Sub R2_EmptyAndNothingAnswersStoredAsNull()
+    <Fact>
+    Public Sub R2_EmptyAndNothingAnswersStoredAsNull()
         Dim x As New RespuestaRig(2), h = x.Cab(Fresh.Text("A"))
         Assert.Equal(1, R.InsertarDetalle(h, x.F, x.S, x.P(0), ""))
         Assert.Equal(1, R.InsertarDetalle(h, x.F, x.S, x.P(1), Nothing))
@@ -80,7 +85,8 @@ Public Class CDRespuestaTests
         Next
     End Sub
 
-    <Fact> Public Sub R3_AnswerValues()
+    <Fact>
+    Public Sub R3_AnswerValues()
         Dim x As New RespuestaRig(1), h = x.Cab(Fresh.Text("A"))
         Assert.Equal(1, R.InsertarDetalleValor(h, x.F, x.S, x.P(0), "1", "1"))
         Assert.Equal(1, R.InsertarDetalleValor(h, x.F, x.S, x.P(0), "2", "2"))
@@ -92,7 +98,8 @@ Public Class CDRespuestaTests
         Assert.Equal(0, R.GetRespuestaValor(h, x.F, x.S, x.P(0)).Rows.Count)
     End Sub
 
-    <Fact> Public Sub R4_ValidationRules()
+    <Fact>
+    Public Sub R4_ValidationRules()
         Dim x As New RespuestaRig(2)
         Assert.Equal(1, R.InsertarValidacionF(x.F, "P1", 1, 1, "P1 > 0", "m1"))
         Assert.Equal(1, R.InsertarValidacionF(x.F, "P2", 1, 1, "P2 > P1", "m2"))
@@ -105,7 +112,8 @@ Public Class CDRespuestaTests
         Assert.Equal(2, R.GetValidacionFControl(x.F, "P2", 1).Rows.Count)
     End Sub
 
-    <Fact> Public Sub R5_RulesComparingAnswers()
+    <Fact>
+    Public Sub R5_RulesComparingAnswers()
         Dim x As New RespuestaRig(3), a = Fresh.Text("A")
         Dim h = x.Cab(a)
         x.Resp(h, 1, "7")
@@ -125,7 +133,8 @@ Public Class CDRespuestaTests
         Assert.Equal(0, R.GetValidacionRespuestaEdit(x.F, "P1", 1, "P2").Rows.Count)
     End Sub
 
-    <Fact> Public Sub R5_VisitGroupAndVisitStoredBothOrNeither()
+    <Fact>
+    Public Sub R5_VisitGroupAndVisitStoredBothOrNeither()
         Dim x As New RespuestaRig(2)
         R.InsertarValidacionF(x.F, "P1", 1, 1, "e", "m")
         Assert.Equal(1, R.InsertarValidacionFRespuesta(x.F, "P1", 1, "P2", x.F, x.S, x.P(1), 2, Nothing))
@@ -136,7 +145,8 @@ Public Class CDRespuestaTests
         Assert.Equal(3, CInt(t.Rows(1)("NumeroVisita")))
     End Sub
 
-    <Fact> Public Sub R6_QAAndQCMessages()
+    <Fact>
+    Public Sub R6_QAAndQCMessages()
         Dim x As New RespuestaRig(2), h = x.Cab(Fresh.Text("A"))
         R.InsertarValidacionF(x.F, "P1", 1, 1, "e", "qa1")
         R.InsertarValidacionF(x.F, "P1", 2, 1, "e", "qc1")
@@ -149,7 +159,8 @@ Public Class CDRespuestaTests
         Assert.Equal(0, R.GetMensajeQC(h, x.F, x.S, x.P(1)).Rows.Count)
     End Sub
 
-    <Fact> Public Sub R7_Lookups()
+    <Fact>
+    Public Sub R7_Lookups()
         Assert.True(R.GetAccion().Rows.Count >= 4)
         Assert.Equal("Femenino", CStr(R.GetParametros(1).Rows(1)("Descripcion")))
         Assert.Equal("Female", CStr(R.GetParametrosIdioma(1, "en").Rows(1)("Descripcion")))

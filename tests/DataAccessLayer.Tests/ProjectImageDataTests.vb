@@ -1,5 +1,6 @@
 Public Class ProjectImageDataTests
-    <Fact> Public Sub I1_ProjectsAndImages()
+    <Fact>
+    Public Sub I1_ProjectsAndImages()
         Dim pj As New CDProyecto(), im As New ProjectImageData(), a = Fresh.Code(), b = Fresh.Code()
         pj.InsertarProyecto(a, "A", "A", "es", "u") : pj.InsertarProyecto(b, "B", "B", "es", "u")
         pj.EditarProyecto(b, "B", "B", "u", 0)
