@@ -1,29 +1,11 @@
 Public Class CDFormatoTests
     Private ReadOnly fo As New CDFormato()
 
-    Private Shared Function NewProject() As Integer
-        Dim code = Fresh.Code()
-        Assert.Equal(1, New CDProyecto().InsertarProyecto(code, "P" & Right(code.ToString(), 6), "Proyecto", "es", "1"))
-        Return code
-    End Function
-
     Private Shared Function NewVisit() As Integer
         Dim p = NewProject(), pr As New CDProyecto()
         Assert.Equal(1, pr.InsertarGrupo(p, 1, "Grupo", 1, "1", 1))
         Assert.Equal(1, pr.InsertarVisita(p, 1, 1, "Visita", "V1", 1, "1", 1))
         Return p
-    End Function
-
-    Private Shared Function NewSite() As Integer
-        Dim name = Fresh.Text("S")
-        Assert.Equal(1, New CDLocal().InsertarLocal(1, "Sede " & name, name))
-        Return CInt(New CDLocal().ListarSede(1).Select("DescripcionCorta = '" & name & "'")(0)("CodigoLocal"))
-    End Function
-
-    Private Shared Function NewUser(site As Integer) As String
-        Dim login = Fresh.Text("u"), us As New CDUsuario()
-        Assert.Equal(1, us.InsertarUsuario(site, login, "Nombre", "Apodo", "NN", login & "@x.org", 0, 1))
-        Return us.ListarUsuariosLocal(site).Select("LoginUsuario = '" & login & "'")(0)("CodigoUsuario").ToString()
     End Function
 
     Private Function NewForm(p As Integer, Optional sexo As Integer = 0, Optional tipo As String = "01") As String
@@ -66,7 +48,7 @@ Public Class CDFormatoTests
         Assert.Equal(a, activos.Rows(0)("IdFormato").ToString())
         Assert.Equal(1, fo.GetTipoFormato().Select("IdTipoDeFormato = '03'").Length)
         Assert.Equal(1, fo.GetIdioma().Select("IdIdioma = 'es'").Length)
-        Dim u = NewUser(NewSite())
+        Dim u = NewUser(NewSite()).Code
         Assert.Equal(1, New CDUsuario().AsignarProyecto(u, p))
         Dim t = fo.FormulariosTest(u)
         Assert.Equal(1, t.Rows.Count)
@@ -180,7 +162,7 @@ Public Class CDFormatoTests
     <Fact>
     Public Sub F8_Routes()
         Dim p = NewVisit(), site = NewSite()
-        Dim u = NewUser(site)
+        Dim u = NewUser(site).Code
         Assert.Equal(1, New CDUsuario().AsignarServicio(u, 1))
         Dim a = NewForm(p), b = NewForm(p, 2), c = NewForm(p)
         Assert.Equal(1, fo.InsertarRutaFormato(p, 1, 1, site, 1, a, u))

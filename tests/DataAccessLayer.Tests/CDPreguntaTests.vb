@@ -3,8 +3,7 @@ Public Class CDPreguntaTests
 
     ' A new project with one form of n sections: {CodigoProyecto, IdFormato, IdSeccion 1, ...}.
     Friend Shared Function Formulario(Optional n As Integer = 1) As String()
-        Dim proy = Fresh.Code()
-        Assert.Equal(1, New CDProyecto().InsertarProyecto(proy, "P", "Proyecto", "es", "u"))
+        Dim proy = NewProject()
         Dim f As New CDFormato()
         Assert.Equal(1, f.InsertarFormato("NF", Fresh.Text("F"), "", "", "", "01", "es", proy, 0, "u", "1"))
         Dim idf = f.GetFormatos(proy).Rows(0)("IdFormato").ToString()

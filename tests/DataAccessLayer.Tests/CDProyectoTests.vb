@@ -1,15 +1,12 @@
 ' A project with group 1 (visits 1, 2), a site, forms F0 (either sex) and F2 (female) and F0's questions DIST and SEXO.
 Friend Class ProyectoRig
-    Public P As Integer = Fresh.Code(), Loc As Integer, S As String
+    Public P As Integer = NewProject(), Loc As Integer = NewSite(), S As String
     Public F As New Dictionary(Of String, String), Q As New Dictionary(Of String, String)
 
     Public Sub New()
-        Dim pj As New CDProyecto(), fo As New CDFormato(), pr As New CDPregunta(), c = Fresh.Text("L")
-        pj.InsertarProyecto(P, "P", "P", "es", "u")
+        Dim pj As New CDProyecto(), fo As New CDFormato(), pr As New CDPregunta()
         pj.InsertarGrupo(P, 1, "G", 1, "u", 1)
         pj.InsertarVisita(P, 1, 1, "V1", "v1", 1, "u", 1) : pj.InsertarVisita(P, 1, 2, "V2", "v2", 2, "u", 1)
-        Call New CDLocal().InsertarLocal(1, "L", c)
-        Loc = New CDLocal().ListarLocalOrganizacion(1).Select("DescripcionCorta = '" & c & "'")(0)("CodigoLocal")
         For Each sx In {0, 2} : fo.InsertarFormato("F" & sx, "T", "", "", "", "01", "es", P, sx, "u", "1") : Next
         For Each r As DataRow In fo.GetFormatos(P).Rows : F(r("Nemotecnico")) = r("IdFormato").ToString() : Next
         fo.InsertarSeccion(F("F0"), "S", "", 1)
@@ -33,12 +30,6 @@ Public Class CDProyectoTests
 
     Friend Shared Function Col(t As DataTable, c As String) As List(Of String)
         Return t.Rows.Cast(Of DataRow)().Select(Function(r) r(c).ToString()).ToList()
-    End Function
-
-    Private Function NewProject() As Integer
-        Dim c = Fresh.Code()
-        Assert.Equal(1, pj.InsertarProyecto(c, "P" & Right(c.ToString(), 6), "Proyecto " & c, "es", "u"))
-        Return c
     End Function
 
     <Fact>

@@ -1,12 +1,8 @@
 ' A project, a site and a form with one section of n questions (P1..Pn), made through the classes.
 Friend Class RespuestaRig
-    Public Proy As Integer = Fresh.Code(), Loc As Integer, F As String, S As String, P As New List(Of String)
+    Public Proy As Integer = NewProject(), Loc As Integer = NewSite(), F As String, S As String, P As New List(Of String)
 
     Public Sub New(n As Integer, Optional tipo As String = "01", Optional combo As Integer? = Nothing)
-        Call New CDProyecto().InsertarProyecto(Proy, "P", "P", "es", "u")
-        Dim corta = Fresh.Text("L")
-        Call New CDLocal().InsertarLocal(1, "L", corta)
-        Loc = New CDLocal().ListarSede(1).Select("DescripcionCorta = '" & corta & "'")(0)("CodigoLocal")
         Dim fo As New CDFormato(), pr As New CDPregunta()
         fo.InsertarFormato("F", "T", "", "", "", tipo, "es", Proy, 0, "u", "1")
         F = fo.GetFormatos(Proy).Rows(0)("IdFormato").ToString()

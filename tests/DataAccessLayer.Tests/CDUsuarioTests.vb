@@ -1,28 +1,6 @@
 Public Class CDUsuarioTests
     Private ReadOnly us As New CDUsuario()
 
-    Private Shared Function NewSite(org As Integer) As Integer
-        Dim name = Fresh.Text("S")
-        Assert.Equal(1, New CDLocal().InsertarLocal(org, "Sede " & name, name))
-        For Each r As DataRow In New CDLocal().ListarSede(org).Rows
-            If r("DescripcionCorta").ToString() = name Then Return CInt(r("CodigoLocal"))
-        Next
-        Throw New Exception("site not listed")
-    End Function
-
-    Private Function NewUser(site As Integer, Optional estado As Integer = 1) As (Code As String, Login As String)
-        Dim login = Fresh.Text("u")
-        Assert.Equal(1, us.InsertarUsuario(site, login, "Nombre " & login, "Apodo", "NN", login & "@x.org", 0, estado))
-        Dim row = us.ListarUsuariosLocal(site).Select("LoginUsuario = '" & login & "'")(0)
-        Return (row("CodigoUsuario").ToString(), login)
-    End Function
-
-    Private Shared Function NewProject() As Integer
-        Dim code = Fresh.Code()
-        Assert.Equal(1, New CDProyecto().InsertarProyecto(code, "P" & Right(code.ToString(), 6), "Proyecto", "es", "1"))
-        Return code
-    End Function
-
     Private Function SignsIn(login As String, pwd As String) As Boolean
         Return us.ValidaUsuario(login, pwd, "10.0.0.1").Rows.Count = 1
     End Function
