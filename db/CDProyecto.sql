@@ -170,7 +170,7 @@ LANGUAGE sql SET datestyle = 'ISO, DMY' AS $$
     FROM p JOIN d ON d.Codigo = p.Codigo JOIN Distrito ds ON ds.CodigoDistrito = d.Valor
     JOIN Provincia pr ON pr.CodigoProvincia = ds.CodigoProvincia JOIN Departamento de ON de.CodigoDepartamento = pr.CodigoDepartamento
     WHERE coalesce(NULLIF($1, ''), p.Codigo) = p.Codigo AND coalesce(NULLIF($5, ''), ds.CodigoDistrito) = ds.CodigoDistrito
-      AND p.f >= coalesce(NULLIF($3, '')::date, '-infinity') AND p.f < coalesce(NULLIF($4, '')::date + 1, 'infinity')
+      AND (NULLIF($3, '') IS NULL OR p.f >= $3::date) AND (NULLIF($4, '') IS NULL OR p.f < $4::date + 1)
     ORDER BY p.Codigo
 $$;
 
@@ -180,16 +180,11 @@ LANGUAGE sql AS $$
     SELECT min(c.FechaVisita), max(c.FechaVisita) FROM Cabecera c WHERE c.CodigoProyecto = $1
 $$;
 
--- A participant's district is their latest answer in the project whose value is a district code.
 CREATE OR REPLACE FUNCTION SPS_GEO_DISTRITO_PROY(CodigoProyecto integer)
 RETURNS TABLE (CodigoDistrito varchar, Descripcion varchar, Participantes integer)
 LANGUAGE sql AS $$
-    WITH d AS (SELECT DISTINCT ON (c.Codigo) c.Codigo, t.Valor FROM Cabecera c
-               JOIN Detalle t ON t.IdCabecera = c.IdCabecera JOIN Distrito x ON x.CodigoDistrito = t.Valor
-               WHERE c.CodigoProyecto = $1 ORDER BY c.Codigo, c.FechaVisita DESC NULLS LAST, c.IdCabecera DESC)
-    SELECT ds.CodigoDistrito, ds.Descripcion, count(*)::integer
-    FROM d JOIN Distrito ds ON ds.CodigoDistrito = d.Valor
-    GROUP BY ds.CodigoDistrito, ds.Descripcion ORDER BY ds.Descripcion
+    SELECT m.CodigoDistrito, m.Distrito, count(*)::integer FROM SPS_GEO_PACIENTEMAPA(NULL, $1, NULL, NULL, NULL) m
+    GROUP BY m.CodigoDistrito, m.Distrito ORDER BY m.Distrito
 $$;
 
 -- A visit's forms are those routed to it at the user's site for one of the user's services, of Sexo 0/NULL or @Sexo; Registrados: those @HC has headers for.
@@ -239,13 +234,7 @@ LANGUAGE sql AS $$
             WHERE pa.IdIdioma = $3 AND pa.CodigoParametro = s.Valor ORDER BY pa.IdCombo LIMIT 1),
            min(c.FechaVisita), max(c.FechaVisita), count(*)::integer
     FROM Cabecera c
-    LEFT JOIN LATERAL (SELECT t.Valor FROM Cabecera h
-                       JOIN Detalle t ON t.IdCabecera = h.IdCabecera JOIN Pregunta q ON q.IdPregunta = t.IdPregunta
-                       LEFT JOIN Combo k ON k.IdCombo = q.IdCombo
-                       WHERE h.Codigo = c.Codigo AND h.CodigoProyecto = $1 AND t.Valor IS NOT NULL
-                         AND (upper(k.Descripcion) = 'SEXO' OR upper(q.Nemotecnico) = 'SEXO'
-                              OR EXISTS (SELECT 1 FROM Etiqueta e WHERE e.IdPregunta = q.IdPregunta AND upper(e.Descripcion) = 'SEXO'))
-                       ORDER BY h.FechaVisita DESC NULLS LAST, h.IdCabecera DESC LIMIT 1) s ON true
+    LEFT JOIN LATERAL (SELECT g.Sexo AS Valor FROM SPS_GENERO_FORMATO(c.Codigo, $1) g) s ON true
     WHERE c.CodigoProyecto = $1 AND c.CodigoLocal = $2 AND strpos(c.Codigo, coalesce($4, '')) > 0
     GROUP BY c.Codigo, s.Valor
     ORDER BY c.Codigo

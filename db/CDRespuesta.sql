@@ -2,12 +2,11 @@
 CREATE OR REPLACE FUNCTION SPI_CABECERA(Codigo varchar DEFAULT NULL, FechaVisita varchar DEFAULT NULL, CodigoGrupoVisita integer DEFAULT NULL,
     CodigoVisita integer DEFAULT NULL, Nombres varchar DEFAULT NULL, IdFormato uuid DEFAULT NULL, CodigoLocal integer DEFAULT NULL,
     CodigoProyecto integer DEFAULT NULL, CodigoUsuario varchar DEFAULT NULL, logStatus integer DEFAULT NULL, Completo integer DEFAULT NULL)
-RETURNS TABLE (IdCabecera integer) LANGUAGE sql AS $$
+RETURNS TABLE (IdCabecera integer) LANGUAGE sql SET datestyle = 'ISO, DMY' AS $$
     WITH c AS (
         INSERT INTO Cabecera (Codigo, FechaVisita, CodigoGrupoVisita, CodigoVisita, Nombres, IdFormato, CodigoLocal, CodigoProyecto,
                               CodigoUsuario, logStatus, Completo)
-        VALUES ($1, CASE WHEN $2 ~ '^\d{1,2}/\d{1,2}/\d{4}$' THEN to_timestamp($2, 'DD/MM/YYYY')::timestamp ELSE NULLIF($2, '')::timestamp END,
-                $3, $4, $5, $6, $7, $8, $9, $10, $11)
+        VALUES ($1, NULLIF($2, '')::timestamp, $3, $4, $5, $6, $7, $8, $9, $10, $11)
         RETURNING *
     ), l AS (
         INSERT INTO CabeceraLog (IdCabecera, Codigo, FechaVisita, CodigoGrupoVisita, CodigoVisita, IdFormato, CodigoLocal, CodigoProyecto,
@@ -22,10 +21,10 @@ $$;
 CREATE OR REPLACE FUNCTION SPU_CABECERA(IdCabecera integer DEFAULT NULL, Codigo varchar DEFAULT NULL, FechaVisita varchar DEFAULT NULL,
     CodigoGrupoVisita integer DEFAULT NULL, CodigoVisita integer DEFAULT NULL, Nombres varchar DEFAULT NULL, IdFormato uuid DEFAULT NULL,
     CodigoLocal integer DEFAULT NULL, CodigoProyecto integer DEFAULT NULL, CodigoUsuario varchar DEFAULT NULL)
-RETURNS integer LANGUAGE sql AS $$
+RETURNS integer LANGUAGE sql SET datestyle = 'ISO, DMY' AS $$
     WITH c AS (
         UPDATE Cabecera SET Codigo = $2,
-               FechaVisita = CASE WHEN $3 ~ '^\d{1,2}/\d{1,2}/\d{4}$' THEN to_timestamp($3, 'DD/MM/YYYY')::timestamp ELSE NULLIF($3, '')::timestamp END,
+               FechaVisita = NULLIF($3, '')::timestamp,
                CodigoGrupoVisita = $4, CodigoVisita = $5, Nombres = $6, IdFormato = $7, CodigoLocal = $8, CodigoProyecto = $9,
                UsuarioModificacion = $10, FechaModificacion = now()
         WHERE IdCabecera = $1

@@ -20,7 +20,8 @@ DO $$ BEGIN IF NOT EXISTS (SELECT FROM pg_roles WHERE rolname = 'backend') THEN
 CREATE DATABASE backend OWNER backend;
 SET client_min_messages = warning;
 SQL
-export PGPASSWORD=backend
+# Procedures may call procedures of a later file: their bodies are checked when they run, as in pg_dump.
+export PGPASSWORD=backend PGOPTIONS="-c check_function_bodies=off"
 for f in db/tables.sql db/CDProyecto.sql db/CDLocal.sql db/ProjectImageData.sql db/CDUsuario.sql \
          db/CDFormato.sql db/CDPregunta.sql db/CDEtiqueta.sql db/CDRespuesta.sql db/CDReporte.sql; do
   [ -f "$f" ] && psql -q -v ON_ERROR_STOP=1 -h 127.0.0.1 -U backend -d backend -f "$f" >/dev/null
