@@ -58,10 +58,6 @@ Public Class TokenWriter
         Dim body As New TokenWriter()
         body.U8(1) : body.Bytes({&H74, 0, 0, 4}) : body.BVarChar("SQL Server stand-in") : body.Bytes({16, 0, 7, &HD0})
         Sized(&HAD, body)
-        EnvChangeCollation()
-    End Sub
-
-    Public Sub EnvChangeCollation()
         EnvChange(7, Collation, New Byte() {})
     End Sub
 
