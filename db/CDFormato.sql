@@ -141,9 +141,14 @@ RETURNS integer LANGUAGE sql AS $$
       SELECT e.NuevaEt, e.Nueva, e.IdNemotecnico, e.Descripcion, e.Estado, e.UsuarioCreacion FROM e RETURNING 1),
   oi AS (INSERT INTO EtiquetaOpcion (IdEtiqueta, IdValor, Glosa, Orden, Estado)
       SELECT e.NuevaEt, o.IdValor, o.Glosa, o.Orden, o.Estado FROM EtiquetaOpcion o JOIN e ON o.IdEtiqueta = e.IdEtiqueta
+      RETURNING 1),
+  ci AS (INSERT INTO EtiquetaOpcionControl (IdEtiqueta, IdValor, IdControl, Orden, IdAccion, Longitud, Decimales, IdCombo,
+        Script, Label, Obligatorio)
+      SELECT e.NuevaEt, c.IdValor, c.IdControl, c.Orden, c.IdAccion, c.Longitud, c.Decimales, c.IdCombo, c.Script, c.Label,
+             c.Obligatorio FROM EtiquetaOpcionControl c JOIN e ON c.IdEtiqueta = e.IdEtiqueta
       RETURNING 1)
   SELECT ((SELECT count(*) FROM s) + (SELECT count(*) FROM q) + (SELECT count(*) FROM ei)
-        + (SELECT count(*) FROM oi))::integer
+        + (SELECT count(*) FROM oi) + (SELECT count(*) FROM ci))::integer
 $$;
 
 -- An empty Guid target section or question is stored as none (NULL).
@@ -418,7 +423,7 @@ LANGUAGE sql AS $$
   SELECT DISTINCT ON (f.IdFormato) f.IdFormato, f.Nemotecnico, f.Titulo, c.IdCabecera, c.FechaVisita
   FROM Cabecera c JOIN Formato f ON f.IdFormato = c.IdFormato
   WHERE c.Codigo = $1 AND f.IdTipoDeFormato = lpad($2::text, 2, '0')
-  ORDER BY f.IdFormato, c.FechaVisita DESC, c.IdCabecera DESC
+  ORDER BY f.IdFormato, c.FechaVisita DESC NULLS LAST, c.IdCabecera DESC
 $$;
 
 CREATE OR REPLACE FUNCTION SPS_VALIDACION_FORMATO(IdFormato uuid, TipoError integer)

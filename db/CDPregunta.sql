@@ -50,8 +50,8 @@ ORDER BY f.Titulo, s.Orden, p.Orden $$;
 -- The mnemonic of the form's last question (highest Numero), the one a new question's mnemonic follows.
 CREATE OR REPLACE FUNCTION SPS_NEMOTECNICO_PREGUNTA(IdFormato uuid)
 RETURNS TABLE (Nemotecnico varchar) LANGUAGE sql STABLE AS $$
-SELECT p.Nemotecnico FROM Pregunta p WHERE p.IdFormato = $1
-ORDER BY p.Numero DESC NULLS LAST, p.FechaCreacion DESC LIMIT 1 $$;
+SELECT (SELECT p.Nemotecnico FROM Pregunta p WHERE p.IdFormato = $1
+ORDER BY p.Numero DESC NULLS LAST, p.FechaCreacion DESC LIMIT 1) $$;
 
 CREATE OR REPLACE FUNCTION SPS_OPCION_RESPUESTA()
 RETURNS SETOF OpcionRespuesta LANGUAGE sql STABLE AS $$

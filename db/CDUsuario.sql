@@ -82,7 +82,7 @@ CREATE OR REPLACE FUNCTION SPI_USUARIO(CodigoLocal integer, LoginUsuario text, N
 RETURNS integer LANGUAGE sql AS $$
     WITH x AS (
         INSERT INTO Usuario (CodigoLocal, LoginUsuario, NombreUsuario, Sobrenombre, Iniciales, correo, ContrasenaUsuario, CondiPass, Estado)
-        VALUES ($1, $2, $3, $4, $5, $6, encode(sha256(convert_to($2, 'UTF8')), 'hex'), 1, coalesce($8, 1))
+        VALUES ($1, $2, $3, $4, $5, $6, encode(sha256(convert_to($2, 'UTF8')), 'hex'), coalesce($7, 1), coalesce($8, 1))
         RETURNING 1)
     SELECT count(*)::integer FROM x
 $$;

@@ -39,6 +39,7 @@ Public Class CDPreguntaTests
     <Fact>
     Public Sub Q1_Questions()
         Dim fm = Formulario()
+        Assert.Equal("-1", P.ObtenerNemotecnico(fm(1)))
         Dim texto = Fresh.Text("Peso")
         Dim a = Pregunta(fm(1), fm(2), texto & " al nacer", "PESO1")
         Dim b = Pregunta(fm(1), fm(2), texto & " actual", "PESO2", 1)

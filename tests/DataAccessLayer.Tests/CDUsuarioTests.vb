@@ -51,10 +51,11 @@ Public Class CDUsuarioTests
     <Fact>
     Public Sub U3_Accounts()
         Dim site = NewSite(2), other = NewSite(2)
-        Dim a = NewUser(site), b = NewUser(site)
+        Dim a = NewUser(site), b = NewUser(site, condiPass:=0)
         Dim u = us.GetUsuario(a.Code).Rows(0)
         Assert.Equal(a.Login, u("LoginUsuario").ToString())
         Assert.Equal(1, CInt(u("CondiPass")))
+        Assert.Equal(0, CInt(us.GetUsuario(b.Code).Rows(0)("CondiPass")))
         Assert.Equal(2, us.ListarUsuariosLocal(site).Rows.Count)
         Assert.Equal(1, us.EditarUsuario(b.Code, other, b.Login, "Otro nombre", "Ap", "ON", "o@x.org", 1))
         Assert.Equal("Otro nombre", us.GetUsuario(b.Code).Rows(0)("NombreUsuario").ToString())

@@ -12,9 +12,9 @@ Public Module Make
         Return CInt(New CDLocal().ListarSede(org).Select("DescripcionCorta = '" & name & "'")(0)("CodigoLocal"))
     End Function
 
-    Public Function NewUser(site As Integer, Optional estado As Integer = 1) As (Code As String, Login As String)
+    Public Function NewUser(site As Integer, Optional estado As Integer = 1, Optional condiPass As Integer = 1) As (Code As String, Login As String)
         Dim login = Fresh.Text("u"), us As New CDUsuario()
-        Assert.Equal(1, us.InsertarUsuario(site, login, "Nombre " & login, "Apodo", "NN", login & "@x.org", 0, estado))
+        Assert.Equal(1, us.InsertarUsuario(site, login, "Nombre " & login, "Apodo", "NN", login & "@x.org", condiPass, estado))
         Return (us.ListarUsuariosLocal(site).Select("LoginUsuario = '" & login & "'")(0)("CodigoUsuario").ToString(), login)
     End Function
 End Module
