@@ -398,6 +398,13 @@ CREATE OR REPLACE FUNCTION SPD_CABECERA(IdCabecera integer) RETURNS integer LANG
   SELECT count(*)::integer FROM x
 $$;
 
+-- A PTID's delete: every header of @IdCabecera's participant (Codigo) at its site and project, each through SPD_CABECERA.
+CREATE OR REPLACE FUNCTION SPD_CABECERA_PTID(IdCabecera integer) RETURNS integer LANGUAGE sql AS $$
+  SELECT coalesce(sum(SPD_CABECERA(c.IdCabecera)), 0)::integer FROM Cabecera h JOIN Cabecera c ON c.IdCabecera = h.IdCabecera
+    OR (c.Codigo, c.CodigoLocal, c.CodigoProyecto) = (h.Codigo, h.CodigoLocal, h.CodigoProyecto)
+  WHERE h.IdCabecera = $1
+$$;
+
 -- Exporting marks the header as exported (EstadoExportacion = 1) with the time.
 CREATE OR REPLACE FUNCTION SPU_ESTADO_EXPORTACION(IdCabecera integer) RETURNS integer LANGUAGE sql AS $$
   WITH x AS (UPDATE Cabecera c SET EstadoExportacion = 1, FechaExportacion = now() WHERE c.IdCabecera = $1 RETURNING 1)

@@ -548,7 +548,7 @@ Public Class CDFormato
         Return dt
     End Function
     Public Function EliminarCabeceraPTID(ByVal IdCabecera As Integer) As Integer
-        Dim cmd As New SqlCommand(spSPD_CABECERA, cn)
+        Dim cmd As New SqlCommand(spSPD_CABECERA_PTID, cn)
         Try
             cn.Open()
             Dim trn As SqlTransaction

@@ -230,7 +230,7 @@ Public Class CDPregunta
             cm.Parameters.Add(New SqlParameter("@NumCol", SqlDbType.Int, 4)).Value = NumCol
             cm.Parameters.Add(New SqlParameter("@Longitud", SqlDbType.Int, 4)).Value = IIf(Longitud = "", 0, Longitud)
             cm.Parameters.Add(New SqlParameter("@Decimales", SqlDbType.Int, 4)).Value = IIf(Decimales = "", 0, Decimales)
-            cm.Parameters.Add(New SqlParameter("@RutaImagen", SqlDbType.VarChar, 250)).Value = IIf(RutaImagen = "", 0, RutaImagen)
+            cm.Parameters.Add(New SqlParameter("@RutaImagen", SqlDbType.VarChar, 250)).Value = IIf(RutaImagen = "", DBNull.Value, RutaImagen)
             cm.Parameters.Add(New SqlParameter("@Usuario", SqlDbType.VarChar, 10)).Value = Usuario
             cm.Parameters.Add(New SqlParameter("@Condicional", SqlDbType.VarChar, 8000)).Value = Condicional
             cm.Parameters.Add(New SqlParameter("@Personalizado", SqlDbType.Int, 4)).Value = Personalizado

@@ -198,9 +198,10 @@ Public Class CDFormatoTests
         Assert.Equal(1, fo.ActualizarEstadoExportacion(h1))
         t = fo.ListarRegistroxFormatoxFechas(nemo, #3/1/2024#, #3/31/2024#, a)
         Assert.Equal(1, CInt(t.Rows(0)("EstadoExportacion")))
-        Assert.Equal(1, fo.EliminarCabecera(h1))
-        Assert.Equal(1, fo.EliminarCabeceraPTID(h2))
+        NewHeader(b, "2024-05-02", f, site, p)
+        Assert.Equal(2, fo.EliminarCabeceraPTID(h2))
         Assert.Equal(0, fo.EliminarCabecera(h2))
+        Assert.Equal(1, fo.EliminarCabecera(h1))
         Assert.Equal(0, fo.ListarRegistroxFormatoxFechas(nemo, #1/1/2024#, #12/31/2024#, "").Rows.Count)
     End Sub
 
