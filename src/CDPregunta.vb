@@ -49,12 +49,12 @@ Public Class CDPregunta
     ''' GetTodasPreguntasPorFormato uses.
     ''' </summary>
     Public Function GetTodasPreguntasxFormato(ByVal IdFormato As Guid) As DataTable
-        Dim da2 As New SqlDataAdapter(spSPS_PREGUNTA_TODOS_FORMATOX, cn)
-        Dim dt2 As New DataTable
-        da2.SelectCommand.CommandType = CommandType.StoredProcedure
-        da2.SelectCommand.Parameters.AddWithValue("@IdFormato", IdFormato)
-        da2.Fill(dt2)
-        Return dt2
+        Dim da As New SqlDataAdapter(spSPS_PREGUNTA_TODOS_FORMATOX, cn)
+        Dim dt As New DataTable
+        da.SelectCommand.CommandType = CommandType.StoredProcedure
+        da.SelectCommand.Parameters.AddWithValue("@IdFormato", IdFormato)
+        da.Fill(dt)
+        Return dt
     End Function
     ''' <summary>
     ''' This method calls SPS_PREGUNTA_TODOS_FORMATO. The Guid is sent as uniqueidentifier.
@@ -263,7 +263,6 @@ Public Class CDPregunta
     Public Function ObtenerNemotecnico(ByVal IdFormato As String) As String
         Dim cm As New SqlCommand(spSPS_NEMOTECNICO_PREGUNTA, cn)
         Dim ultimoNemo As String
-        Dim status As String
         Dim trn As SqlTransaction
         Try
             cn.Open()
@@ -285,11 +284,11 @@ Public Class CDPregunta
         Catch ex As SqlException
             Dim msg As String = ex.Message.ToString
             cn.Close()
-            Return CStr(-1)
+            Return "-1"
         Catch ex As Exception
             Dim msg As String = ex.Message.ToString
             cn.Close()
-            Return CStr(-1)
+            Return "-1"
         End Try
     End Function
     ''' <summary>
