@@ -58,13 +58,13 @@ Public Class CDUsuario
     ''' </summary>
     Public Function ExisteUsuario2(ByVal CodigoUsuario As String) As DataTable
         Dim sqlDA As New SqlDataAdapter(spSPS_EXISTE_USUARIO2, cn)
-        Dim dtUson As New DataTable
+        Dim dt As New DataTable
         sqlDA.SelectCommand.CommandType = CommandType.StoredProcedure
 
         sqlDA.SelectCommand.Parameters.AddWithValue("@CodigoUsuario", CodigoUsuario)
-        sqlDA.Fill(dtUson)
+        sqlDA.Fill(dt)
 
-        Return dtUson
+        Return dt
 
     End Function
 
@@ -80,14 +80,14 @@ Public Class CDUsuario
     ''' </summary>
     Public Function CambiarClave(ByVal CodigoUsuario As String, ByVal ContrasenaAnterior As String, ByVal NuevaContrasena As String) As DataTable
         Dim sqlDA As New SqlDataAdapter(spSPU_CAMBIAR_CLAVE, cn)
-        Dim dtUson As New DataTable
+        Dim dt As New DataTable
         sqlDA.SelectCommand.CommandType = CommandType.StoredProcedure
 
         sqlDA.SelectCommand.Parameters.AddWithValue("@CodigoUsuario", CodigoUsuario)
         sqlDA.SelectCommand.Parameters.AddWithValue("@ContrasenaAnterior", ContrasenaAnterior)
         sqlDA.SelectCommand.Parameters.AddWithValue("@NuevaContrasena", NuevaContrasena)
-        sqlDA.Fill(dtUson)
-        Return dtUson
+        sqlDA.Fill(dt)
+        Return dt
     End Function
 
     ''' <summary>
@@ -95,13 +95,13 @@ Public Class CDUsuario
     ''' </summary>
     Public Function ExisteUsuario(ByVal CodigoUsuario As Integer) As DataTable
         Dim sqlDA As New SqlDataAdapter(spSPS_EXISTE_USUARIO, cn)
-        Dim dtUson As New DataTable
+        Dim dt As New DataTable
         sqlDA.SelectCommand.CommandType = CommandType.StoredProcedure
 
         sqlDA.SelectCommand.Parameters.AddWithValue("@CodigoUsuario", CodigoUsuario)
-        sqlDA.Fill(dtUson)
+        sqlDA.Fill(dt)
 
-        Return dtUson
+        Return dt
 
     End Function
 
@@ -110,13 +110,13 @@ Public Class CDUsuario
     ''' </summary>
     Public Function GetMenuData(ByVal CodigoUsuario As String) As DataTable
         Dim sqlDA As New SqlDataAdapter(spSPS_LISTAR_MENU_OPCIONES_USUARIO, cn)
-        Dim dtComprobante As New DataTable
+        Dim dt As New DataTable
         sqlDA.SelectCommand.CommandType = CommandType.StoredProcedure
 
         sqlDA.SelectCommand.Parameters.AddWithValue("@CodigoUsuario", CodigoUsuario)
-        sqlDA.Fill(dtComprobante)
+        sqlDA.Fill(dt)
 
-        Return dtComprobante
+        Return dt
     End Function
 
 
@@ -126,16 +126,16 @@ Public Class CDUsuario
     ''' </summary>
     Public Function GetAutogeneradoPTID(ByVal CodigoProyecto As Integer, ByVal CodigoLocal As Integer) As DataTable
         Dim sqlDA As New SqlDataAdapter(spSPS_AUTOGENERAR_CODIGO, cn)
-        Dim dtUson As New DataTable
+        Dim dt As New DataTable
         sqlDA.SelectCommand.CommandType = CommandType.StoredProcedure
 
         sqlDA.SelectCommand.Parameters.AddWithValue("@CodigoProyecto", CodigoProyecto)
         sqlDA.SelectCommand.Parameters.AddWithValue("@CodigoLocal", CodigoLocal)
 
 
-        sqlDA.Fill(dtUson)
+        sqlDA.Fill(dt)
 
-        Return dtUson
+        Return dt
     End Function
 
 #Region "Asignar proyectos"
@@ -214,11 +214,11 @@ Public Class CDUsuario
     ''' </summary>
     Public Function ListarProyectosAsignados(ByVal CodigoUsuario As String) As DataTable
         Dim sqlDA As New SqlDataAdapter(spSPS_ASIGNAR_PROYECTOS_USUARIO, cn)
-        Dim dtComprobante As New DataTable
+        Dim dt As New DataTable
         sqlDA.SelectCommand.CommandType = CommandType.StoredProcedure
         sqlDA.SelectCommand.Parameters.AddWithValue("@CodigoUsuario", CodigoUsuario)
-        sqlDA.Fill(dtComprobante)
-        Return dtComprobante
+        sqlDA.Fill(dt)
+        Return dt
     End Function
 
 #End Region
@@ -229,13 +229,13 @@ Public Class CDUsuario
     ''' </summary>
     Public Function ListarServicios(ByVal CodigoLocal As Integer) As DataTable
         Dim sqlDA As New SqlDataAdapter(spSPS_SERVICIO_LOCAL, cn)
-        Dim dtComprobante As New DataTable
+        Dim dt As New DataTable
         sqlDA.SelectCommand.CommandType = CommandType.StoredProcedure
         sqlDA.SelectCommand.Parameters.AddWithValue("@CodigoLocal", CodigoLocal)
 
-        sqlDA.Fill(dtComprobante)
+        sqlDA.Fill(dt)
 
-        Return dtComprobante
+        Return dt
     End Function
 
     ''' <summary>
@@ -243,11 +243,11 @@ Public Class CDUsuario
     ''' </summary>
     Public Function ListarPermisos() As DataTable
         Dim sqlDA As New SqlDataAdapter(spSPS_PERMISOS, cn)
-        Dim dtComprobante As New DataTable
+        Dim dt As New DataTable
         sqlDA.SelectCommand.CommandType = CommandType.StoredProcedure
-        sqlDA.Fill(dtComprobante)
+        sqlDA.Fill(dt)
 
-        Return dtComprobante
+        Return dt
     End Function
 
     ''' <summary>
@@ -314,11 +314,11 @@ Public Class CDUsuario
 
     Public Function ListarServiciosAsignados(ByVal CodigoUsuario As String) As DataTable
         Dim sqlDA As New SqlDataAdapter(spSPS_SERVICIOS_USUARIO, cn)
-        Dim dtComprobante As New DataTable
+        Dim dt As New DataTable
         sqlDA.SelectCommand.CommandType = CommandType.StoredProcedure
         sqlDA.SelectCommand.Parameters.AddWithValue("@CodigoUsuario", CodigoUsuario)
-        sqlDA.Fill(dtComprobante)
-        Return dtComprobante
+        sqlDA.Fill(dt)
+        Return dt
     End Function
 #End Region
 
@@ -386,11 +386,11 @@ Public Class CDUsuario
 
     Public Function ListarPermisosAsignados(ByVal CodigoUsuario As String) As DataTable
         Dim sqlDA As New SqlDataAdapter(spSPS_PERMISOS_USUARIO, cn)
-        Dim dtComprobante As New DataTable
+        Dim dt As New DataTable
         sqlDA.SelectCommand.CommandType = CommandType.StoredProcedure
         sqlDA.SelectCommand.Parameters.AddWithValue("@CodigoUsuario", CodigoUsuario)
-        sqlDA.Fill(dtComprobante)
-        Return dtComprobante
+        sqlDA.Fill(dt)
+        Return dt
     End Function
 #End Region
 
@@ -488,27 +488,27 @@ Public Class CDUsuario
     Public Function GetUsuario(ByVal CodigoUsuario As String) As DataTable
         Dim sqlDA As New SqlDataAdapter(spSPS_USUARIO, cn)
 
-        Dim dtUson As New DataTable
+        Dim dt As New DataTable
         sqlDA.SelectCommand.CommandType = CommandType.StoredProcedure
 
         sqlDA.SelectCommand.Parameters.AddWithValue("@CodigoUsuario", CodigoUsuario)
 
-        sqlDA.Fill(dtUson)
+        sqlDA.Fill(dt)
 
-        Return dtUson
+        Return dt
 
     End Function
 #End Region
 
     Function ListarUsuariosLocal(ByVal CodigoLocal As Integer) As DataTable
         Dim sqlDA As New SqlDataAdapter(spSPS_USUARIO_LOCAL, cn)
-        Dim dtUson As New DataTable
+        Dim dt As New DataTable
         sqlDA.SelectCommand.CommandType = CommandType.StoredProcedure
 
         sqlDA.SelectCommand.Parameters.AddWithValue("@CodigoLocal", CodigoLocal)
-        sqlDA.Fill(dtUson)
+        sqlDA.Fill(dt)
 
-        Return dtUson
+        Return dt
     End Function
 
     ''' <summary>
@@ -577,15 +577,15 @@ Public Class CDUsuario
     ''' </summary>
     Public Function ValidaPassword(ByVal oldPwd As String, ByVal newPwd As String, ByVal CodigoUsuario As String, ByVal CodigoLocal As Integer) As DataTable
         Dim sqlDA As New SqlDataAdapter(spSPS_ValidaContrasena, cn)
-        Dim dtUson As New DataTable
+        Dim dt As New DataTable
         sqlDA.SelectCommand.CommandType = CommandType.StoredProcedure
 
         sqlDA.SelectCommand.Parameters.AddWithValue("@ContrasenaAnterior", oldPwd)
         sqlDA.SelectCommand.Parameters.AddWithValue("@NuevaContrasena", newPwd)
         sqlDA.SelectCommand.Parameters.AddWithValue("@CodigoUsuario", CodigoUsuario)
         sqlDA.SelectCommand.Parameters.AddWithValue("@CodigoLocal", CodigoLocal)
-        sqlDA.Fill(dtUson)
-        Return dtUson
+        sqlDA.Fill(dt)
+        Return dt
     End Function
 
     ''' <summary>
@@ -594,14 +594,14 @@ Public Class CDUsuario
     ''' </summary>
     Public Function ValidaUsuario(ByVal user As String, ByVal password As String, ByVal IP As String) As DataTable
         Dim sqlDA As New SqlDataAdapter(spSPS_VERIFICAUSUARIO, cn)
-        Dim dtUson As New DataTable
+        Dim dt As New DataTable
         sqlDA.SelectCommand.CommandType = CommandType.StoredProcedure
 
         sqlDA.SelectCommand.Parameters.AddWithValue("@LoginUsuario", user)
         sqlDA.SelectCommand.Parameters.AddWithValue("@ContrasenaUsuario", password)
         sqlDA.SelectCommand.Parameters.AddWithValue("@IP", IP)
-        sqlDA.Fill(dtUson)
-        Return dtUson
+        sqlDA.Fill(dt)
+        Return dt
     End Function
 
     ''' <summary>
