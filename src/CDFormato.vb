@@ -146,11 +146,11 @@ Public Class CDFormato
             cmd.Transaction = trn
             ' The count is the total rows reported by the insert, update and delete statements
             ' the procedure runs.
-            Dim id As Integer = cmd.ExecuteNonQuery
+            Dim rowsAffected As Integer = cmd.ExecuteNonQuery
             ' Nothing the procedure changed is kept until Commit.
             trn.Commit()
             cn.Close()
-            Return id
+            Return rowsAffected
         Catch ex As SqlException
             Dim error_message As String = ex.Message.ToString()
             ' Closing the connection rolls back the pending transaction, so a failed call
@@ -220,10 +220,10 @@ Public Class CDFormato
             cmd.Parameters.Add(New SqlParameter("@IdOrden", SqlDbType.Int, 4)).Value = IdOrden
 
             cmd.Transaction = trn
-            Dim id As Integer = cmd.ExecuteNonQuery
+            Dim rowsAffected As Integer = cmd.ExecuteNonQuery
             trn.Commit()
             cn.Close()
-            Return id
+            Return rowsAffected
         Catch ex As SqlException
             Dim error_message As String = ex.Message.ToString()
             cn.Close()
@@ -273,10 +273,10 @@ Public Class CDFormato
             cmd.Parameters.Add(New SqlParameter("@Finalizar", SqlDbType.Int, 4)).Value = Finalizar
 
             cmd.Transaction = trn
-            Dim id As Integer = cmd.ExecuteNonQuery
+            Dim rowsAffected As Integer = cmd.ExecuteNonQuery
             trn.Commit()
             cn.Close()
-            Return id
+            Return rowsAffected
         Catch ex As SqlException
             Dim error_message As String = ex.Message.ToString()
             cn.Close()
@@ -307,10 +307,10 @@ Public Class CDFormato
             cmd.Parameters.Add(New SqlParameter("@IdOrden", SqlDbType.Int, 4)).Value = IdOrden
 
             cmd.Transaction = trn
-            Dim id As Integer = cmd.ExecuteNonQuery
+            Dim rowsAffected As Integer = cmd.ExecuteNonQuery
             trn.Commit()
             cn.Close()
-            Return id
+            Return rowsAffected
         Catch ex As SqlException
             Dim error_message As String = ex.Message.ToString()
             cn.Close()
@@ -353,10 +353,10 @@ Public Class CDFormato
             cmd.Parameters.Add(New SqlParameter("@IdFormatoOrigen", SqlDbType.VarChar, 40)).Value = IIf(IdFormatoOrigen = "", DBNull.Value, IdFormatoOrigen)
 
             cmd.Transaction = trn
-            Dim id As Integer = cmd.ExecuteNonQuery
+            Dim rowsAffected As Integer = cmd.ExecuteNonQuery
             trn.Commit()
             cn.Close()
-            Return id
+            Return rowsAffected
         Catch ex As SqlException
             Dim error_message As String = ex.Message.ToString()
             cn.Close()
@@ -435,10 +435,10 @@ Public Class CDFormato
             cmd.Parameters.Add(New SqlParameter("@IdValor", SqlDbType.VarChar, 10)).Value = idValor
 
             cmd.Transaction = trn
-            Dim id As Integer = cmd.ExecuteNonQuery
+            Dim rowsAffected As Integer = cmd.ExecuteNonQuery
             trn.Commit()
             cn.Close()
-            Return id
+            Return rowsAffected
         Catch ex As SqlException
             Dim error_message As String = ex.Message.ToString()
             cn.Close()
@@ -471,10 +471,10 @@ Public Class CDFormato
             cmd.Parameters.Add(New SqlParameter("@Finalizar", SqlDbType.Int, 4)).Value = Finalizar
 
             cmd.Transaction = trn
-            Dim id As Integer = cmd.ExecuteNonQuery
+            Dim rowsAffected As Integer = cmd.ExecuteNonQuery
             trn.Commit()
             cn.Close()
-            Return id
+            Return rowsAffected
         Catch ex As SqlException
             Dim error_message As String = ex.Message.ToString()
             cn.Close()
@@ -559,10 +559,10 @@ Public Class CDFormato
             cmd.Parameters.Add(New SqlParameter("@IdCabecera", SqlDbType.Int, 4)).Value = IdCabecera
 
             cmd.Transaction = trn
-            Dim id As Integer = cmd.ExecuteNonQuery
+            Dim rowsAffected As Integer = cmd.ExecuteNonQuery
             trn.Commit()
             cn.Close()
-            Return id
+            Return rowsAffected
         Catch ex As SqlException
             Dim error_message As String = ex.Message.ToString()
             cn.Close()
@@ -589,10 +589,10 @@ Public Class CDFormato
             cmd.Parameters.Add(New SqlParameter("@IdCabecera", SqlDbType.Int, 4)).Value = IdCabecera
 
             cmd.Transaction = trn
-            Dim id As Integer = cmd.ExecuteNonQuery
+            Dim rowsAffected As Integer = cmd.ExecuteNonQuery
             trn.Commit()
             cn.Close()
-            Return id
+            Return rowsAffected
         Catch ex As SqlException
             Dim error_message As String = ex.Message.ToString()
             cn.Close()
@@ -618,10 +618,10 @@ Public Class CDFormato
             cmd.CommandType = CommandType.StoredProcedure
             cmd.Parameters.Add(New SqlParameter("@IdCabecera", SqlDbType.Int, 4)).Value = IdCabecera
             cmd.Transaction = trn
-            Dim Id As Integer = cmd.ExecuteNonQuery
+            Dim rowsAffected As Integer = cmd.ExecuteNonQuery
             trn.Commit()
             cn.Close()
-            Return Id
+            Return rowsAffected
         Catch ex As SqlException
             Dim error_message As String = ex.Message.ToString()
             cn.Close()
@@ -666,10 +666,10 @@ Public Class CDFormato
             cmd.Parameters.Add(New SqlParameter("@IdFormatoDestino", SqlDbType.VarChar, 50)).Value = IdFormatoDestino
 
             cmd.Transaction = trn
-            Dim id As Integer = cmd.ExecuteNonQuery
+            Dim rowsAffected As Integer = cmd.ExecuteNonQuery
             trn.Commit()
             cn.Close()
-            Return id
+            Return rowsAffected
         Catch ex As SqlException
             Dim error_message As String = ex.Message.ToString()
             cn.Close()
@@ -703,10 +703,10 @@ Public Class CDFormato
             ' ExecuteScalar returns the first column of the first row. With no row it returns
             ' Nothing, which converts to 0, so 0 can mean "no row". A DBNull value fails the
             ' conversion, and the Catch turns it into -1.
-            Dim id As Integer = cmd.ExecuteScalar
+            Dim nroPregunta As Integer = cmd.ExecuteScalar
             trn.Commit()
             cn.Close()
-            Return id
+            Return nroPregunta
         Catch ex As SqlException
             Dim error_message As String = ex.Message.ToString()
             cn.Close()
@@ -796,10 +796,10 @@ Public Class CDFormato
             cmd.Parameters.Add(New SqlParameter("@Estado", SqlDbType.Int)).Value = Estado
             cmd.Parameters.Add(New SqlParameter("@Test", SqlDbType.Int)).Value = Test
             cmd.Transaction = trn
-            Dim id As Integer = cmd.ExecuteNonQuery
+            Dim rowsAffected As Integer = cmd.ExecuteNonQuery
             trn.Commit()
             cn.Close()
-            Return id
+            Return rowsAffected
         Catch ex As SqlException
             Dim error_message As String = ex.Message.ToString()
             cn.Close()
@@ -844,10 +844,10 @@ Public Class CDFormato
             cmd.Parameters.Add(New SqlParameter("@CodigoUsuario", SqlDbType.VarChar, 10)).Value = CodigoUsuario
             cmd.Parameters.Add(New SqlParameter("@Version", SqlDbType.VarChar, 5)).Value = Version
             cmd.Transaction = trn
-            Dim id As Integer = cmd.ExecuteNonQuery
+            Dim rowsAffected As Integer = cmd.ExecuteNonQuery
             trn.Commit()
             cn.Close()
-            Return id
+            Return rowsAffected
         Catch ex As SqlException
             Dim error_message As String = ex.Message.ToString()
             cn.Close()
@@ -897,10 +897,10 @@ Public Class CDFormato
             cmd.Parameters.Add(New SqlParameter("@IdSeccion", SqlDbType.VarChar, 50)).Value = IdSeccion
 
             cmd.Transaction = trn
-            Dim id As Integer = cmd.ExecuteNonQuery
+            Dim rowsAffected As Integer = cmd.ExecuteNonQuery
             trn.Commit()
             cn.Close()
-            Return id
+            Return rowsAffected
         Catch ex As SqlException
             Dim error_message As String = ex.Message.ToString()
             cn.Close()
@@ -932,10 +932,10 @@ Public Class CDFormato
             cmd.Parameters.Add(New SqlParameter("@Orden", SqlDbType.Int, 4)).Value = Orden
 
             cmd.Transaction = trn
-            Dim id As Integer = cmd.ExecuteNonQuery
+            Dim rowsAffected As Integer = cmd.ExecuteNonQuery
             trn.Commit()
             cn.Close()
-            Return id
+            Return rowsAffected
         Catch ex As SqlException
             Dim error_message As String = ex.Message.ToString()
             cn.Close()
@@ -966,10 +966,10 @@ Public Class CDFormato
             cmd.Parameters.Add(New SqlParameter("@Orden", SqlDbType.Int, 4)).Value = Orden
 
             cmd.Transaction = trn
-            Dim id As Integer = cmd.ExecuteNonQuery
+            Dim rowsAffected As Integer = cmd.ExecuteNonQuery
             trn.Commit()
             cn.Close()
-            Return id
+            Return rowsAffected
         Catch ex As SqlException
             Dim error_message As String = ex.Message.ToString()
             cn.Close()
@@ -1063,10 +1063,10 @@ Public Class CDFormato
             cmd.Parameters.Add(New SqlParameter("@Texto", SqlDbType.VarChar, 300)).Value = Texto
 
             cmd.Transaction = trn
-            Dim id As Integer = cmd.ExecuteNonQuery
+            Dim rowsAffected As Integer = cmd.ExecuteNonQuery
             trn.Commit()
             cn.Close()
-            Return id
+            Return rowsAffected
         Catch ex As SqlException
             Dim error_message As String = ex.Message.ToString()
             cn.Close()
@@ -1098,10 +1098,10 @@ Public Class CDFormato
             cmd.Parameters.Add(New SqlParameter("@IdFormato", SqlDbType.VarChar, 60)).Value = IdFormato
 
             cmd.Transaction = trn
-            Dim id As Integer = cmd.ExecuteNonQuery
+            Dim rowsAffected As Integer = cmd.ExecuteNonQuery
             trn.Commit()
             cn.Close()
-            Return id
+            Return rowsAffected
         Catch ex As SqlException
             Dim error_message As String = ex.Message.ToString()
             cn.Close()
@@ -1134,10 +1134,10 @@ Public Class CDFormato
             cmd.Parameters.Add(New SqlParameter("@CodigoUsuario", SqlDbType.VarChar, 10)).Value = CodigoUsuario
 
             cmd.Transaction = trn
-            Dim id As Integer = cmd.ExecuteNonQuery
+            Dim rowsAffected As Integer = cmd.ExecuteNonQuery
             trn.Commit()
             cn.Close()
-            Return id
+            Return rowsAffected
         Catch ex As SqlException
             Dim error_message As String = ex.Message.ToString()
             cn.Close()
